@@ -616,6 +616,7 @@ ByRef ITEM As Short, ByRef TXT As String, ByVal WIchi As Integer)
             Exit Sub
         End If
         WJanp = WPG
+        Form1.ListView1.Items.Add(WTime)
         If WJanp <> "変化なし" Then
             WAPPSerch(WJanp, AppTX, AppCo, AppVS)
             If AppTX = "" Or AppTX = "情報なし" Then
@@ -626,9 +627,6 @@ ByRef ITEM As Short, ByRef TXT As String, ByVal WIchi As Integer)
                 Form1.ListView1.Items(Form1.ListView1.Items.Count - 1).BackColor = System.Drawing.Color.YellowGreen
             End If
         End If
-        ' This routine adds its own row, unlike WLVSet. The coloring above applies to whatever row
-        ' was last before this Add.
-        Form1.ListView1.Items.Add(WTime)
         Form1.ListView1.Items(Form1.ListView1.Items.Count - 1).SubItems.Add(WJanp)    'プロセス名
         Form1.ListView1.Items(Form1.ListView1.Items.Count - 1).SubItems.Add(WPID)    'PID
         Form1.ListView1.Items(Form1.ListView1.Items.Count - 1).SubItems.Add("")    'mem-1
