@@ -191,7 +191,8 @@ short GetVersionExA(OSVERSIONINFO *v)
 
 int CreateToolhelp32Snapshot(INT32 flags, INT32 pid)
 {
-    INT32 pids[32768], needed;
+    static INT32 pids[32768];
+    INT32 needed;
     char path[PATH_MAX], *name;
     int s, i, n;
     FILE *f;
