@@ -55,7 +55,6 @@ Public Class PassTests
         Dim P = StartProcess("memview-check")
         Pass(F)
         F.List1.SetItemChecked(F.List1.Items.IndexOf(Microsoft.VisualBasic.Right("     " & P.Id, 5) & " memview-check"), True)
-        Pass(F)
         EndProcess(P)
         Pass(F)
         Dim WRows = Rows(F.ListView1, P.Id)
@@ -106,9 +105,9 @@ Public Class PassTests
         ReDim APPName(0) : ReDim APPText(0) : ReDim APPConp(0) : ReDim APPPass(0) : ReDim APPVerS(0)
         EndProcess(WGreen)
         Pass(F)
-        Assert.Equal(System.Drawing.Color.Red, Rows(F.ListView2, WRed.Id)(1).BackColor)
-        Assert.Equal(System.Drawing.Color.HotPink, Rows(F.ListView2, WPink.Id)(1).BackColor)
-        Assert.Equal(System.Drawing.Color.YellowGreen, Rows(F.ListView2, WGreen.Id)(1).BackColor)
+        Assert.Equal(System.Drawing.Color.Red, Rows(F.ListView2, WRed.Id).Last().BackColor)
+        Assert.Equal(System.Drawing.Color.HotPink, Rows(F.ListView2, WPink.Id).Last().BackColor)
+        Assert.Equal(System.Drawing.Color.YellowGreen, Rows(F.ListView2, WGreen.Id).Last().BackColor)
     End Sub
 
     <Fact>
