@@ -177,9 +177,9 @@ Module Module1
 
         WDATA = VB.Format(Now, "yyyy/MM/dd HH:mm:ss ")
 
-        ' A changed time resets DSEQ to 1 and rebuilds List4 from the current top-level windows,
+        ' A changed second resets DSEQ to 1 and rebuilds List4 from the current top-level windows,
         ' so the title lookups below see fresh windows.
-        If WDTime = Now Then
+        If VB.Format(WDTime, "yyyy/MM/dd HH:mm:ss ") = WDATA Then
             DSEQ = DSEQ + 1
         Else
             WDTime = Now
@@ -264,7 +264,7 @@ Module Module1
                         If NumItemsVar Then
 
                             'First retrieve the module's name
-                            PG2 = Space(MAX_PATH)
+                            PG2 = Space(500)
 
                             TempIntX = 500
 
@@ -1171,7 +1171,7 @@ L1:     Form1.Label1.Text = "WAPPSerch " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss")
         On Error GoTo L1
         Cmoji = WData
         For ii = 1 To Len(Cmoji)
-            If Hex(Asc(Mid(Cmoji, ii, 1))) < Hex(NORMAL_PRIORITY_CLASS) Then
+            If Asc(Mid(Cmoji, ii, 1)) < NORMAL_PRIORITY_CLASS Then
                 Mid(Cmoji, ii, 1) = "!"
             End If
         Next ii

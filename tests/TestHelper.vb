@@ -11,6 +11,7 @@ Friend Module TestHelper
         F.Show()
         F.Timer1.Enabled = False
         WGoukei = 0
+        WDTime = Nothing
         Return F
     End Function
 
@@ -23,7 +24,7 @@ Friend Module TestHelper
     'bash の写しを Name で起こす（動き出したら空行を出す）。１行目を受けるとメモリーを増やし「ok」と答え、入力が閉じると終わる
     Friend Function StartProcess(ByVal Name As String) As System.Diagnostics.Process
         Dim WExe As String = System.IO.Path.Combine(TestDir, Name)
-        System.IO.Directory.CreateDirectory(TestDir)
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(WExe))
         System.Diagnostics.Process.Start("cp", "/bin/bash " & WExe).WaitForExit()
         Dim WInfo As New System.Diagnostics.ProcessStartInfo(WExe, "-c 'echo; read a; x=$(head -c 30000000 /dev/zero | tr ""\0"" a); echo ok; read b'")
         WInfo.UseShellExecute = False
