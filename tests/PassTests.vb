@@ -6,25 +6,17 @@ Public Class PassTests
         Dim F As Form1 = NewForm1()
         Pass(F)
         Dim P = StartProcess("memview-start")
+        'MAX_PATH を超えるパスも、GetModuleFileNameExA は PG2 の中に書き、行は「開始」になる
+        Dim PLong = StartProcess(StrDup(100, "d") & "/" & StrDup(100, "e") & "/" & StrDup(100, "f") & "/" & StrDup(100, "g") & "/memview-long")
         Pass(F)
         Dim WRows = Rows(F.ListView2, P.Id)
+        Dim WLong = Rows(F.ListView2, PLong.Id)
         EndProcess(P)
+        EndProcess(PLong)
         Assert.Equal(1, WRows.Count)
         Assert.Equal("開始", WRows(0).SubItems(5).Text)
         Assert.Contains(Microsoft.VisualBasic.Right("     " & P.Id, 5) & " memview-start", F.List1.Items.Cast(Of String))
-    End Sub
-
-    <Fact>
-    Public Sub StartedProcessWithPathOverMaxPathGetsStartRow()
-        'MAX_PATH を超えるパスも、GetModuleFileNameExA は PG2 の中に書き、行は「開始」になる
-        Dim F As Form1 = NewForm1()
-        Pass(F)
-        Dim P = StartProcess(StrDup(100, "d") & "/" & StrDup(100, "e") & "/" & StrDup(100, "f") & "/" & StrDup(100, "g") & "/memview-long")
-        Pass(F)
-        Dim WRows = Rows(F.ListView2, P.Id)
-        EndProcess(P)
-        Assert.Equal(1, WRows.Count)
-        Assert.Equal("開始", WRows(0).SubItems(5).Text)
+        Assert.Equal("開始", WLong.Single().SubItems(5).Text)
     End Sub
 
     <Fact>
