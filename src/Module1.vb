@@ -136,31 +136,25 @@ Module Module1
 
         ' Returns "" on every path. Results exist only as list rows and changes to the ByRef
         ' arrays.
-        Dim PrevLine As String
+        Dim PGNAME As String
         Dim WC As Integer
-        Dim RetVal As Integer
-        Dim PIDs(200), WLoc As Integer
+        Dim WPMID(200), WLoc As Integer
         Dim TPN As String
         Dim NLen As Integer
         Dim BName As String
-        Dim AddrVar As Integer
-        Dim NumItemsVar As Integer
-        Dim TempIntX As Integer
+        Dim cbNeeded As Integer
+        Dim ModulesFound As Integer
         Dim WMEMDATA As Integer
         Dim SeqNo As Short  '順番を作る
-        Dim Crit As Boolean
         Dim WTime As String
         Dim WWinOPNF As String
         Dim WChange As String
-        Dim WINFO As String
         Dim WDATA As String
         Dim WRowKey As String
-        Dim PBC As Integer
         Dim PG2 As String
 
-        PrevLine = ""
+        PGNAME = ""
         TPN = ""
-        WINFO = ""
         WChange = ""
         WTime = ""
         WWinOPNF = ""
@@ -190,8 +184,6 @@ Module Module1
         '現在の使用メモリーを取得
         GlobalMemoryStatus(MEMBuf)
 
-        Crit = False
-
         'Windows95/98判定
         Select Case getVersion()
             ' Only platform id 2 enumerates processes. Any other id leaves all arrays untouched,
@@ -217,7 +209,7 @@ Module Module1
                     ' pgsize bytes fit. Slot 0 is never used. pgsize is a power of two of at least
                     ' 16, so the division is exact.
                     ReDim Processes(pgsize / 4)
-                    RetVal = EnumProcesses(Processes(1), pgsize, pgReturned)
+                    EnumProcesses(Processes(1), pgsize, pgReturned)
                 Loop
 
 
@@ -234,15 +226,15 @@ Module Module1
                     If Processes(ii) = 0 Then
                     Else
                         TPN = ""
-                        PrevLine = ""
+                        PGNAME = ""
                         For WLoc = 0 To UBound(WPID)
                             If WPID(WLoc) = Processes(ii) Then
                                 TPN = WPG(WLoc)
-                                PrevLine = WPG(WLoc)
+                                PGNAME = WPG(WLoc)
                                 WMEMDATA = WNetMem(WLoc)
                                 ' A known PID stored with an empty name is shown as "???".
-                                If PrevLine = "" Then
-                                    PrevLine = "???"
+                                If PGNAME = "" Then
+                                    PGNAME = "???"
                                 End If
                                 Exit For
                             End If
@@ -250,42 +242,40 @@ Module Module1
                         'ゼロ件のときは
                         If WLoc > UBound(WPID) Then
                             Processes(ii) = 0
-                            PrevLine = "判別不可能"
-                            TPN = PrevLine
+                            PGNAME = "判別不可能"
+                            TPN = PGNAME
                         End If
                     End If
 
                     If dwHProcess = 0 Then
                     Else
-                        ' PIDs receives module handles. 200 bytes is 50 Integers, inside the 201
+                        ' WPMID receives module handles. 200 bytes is 50 Integers, inside the 201
                         ' slots, and only the first handle is used.
-                        NumItemsVar = EnumProcessModules(dwHProcess, PIDs(1), 200, AddrVar)
+                        ModulesFound = EnumProcessModules(dwHProcess, WPMID(1), 200, cbNeeded)
 
-                        If NumItemsVar Then
+                        If ModulesFound Then
 
                             'First retrieve the module's name
                             PG2 = Space(500)
 
-                            TempIntX = 500
-
-                            NLen = GetModuleFileNameExA(dwHProcess, PIDs(1), PG2, TempIntX)
-                            PrevLine = Left(PG2, NLen)
+                            NLen = GetModuleFileNameExA(dwHProcess, WPMID(1), PG2, 500)
+                            PGNAME = Left(PG2, NLen)
                             ' Option Compare Text makes string = ignore case, so upper-casing does
                             ' not stop matches against stored names.
-                            PrevLine = UCase(Trim(PrevLine))
-                            BName = Trim(Replace_Renamed(PrevLine, Chr(0), ""))
+                            PGNAME = UCase(Trim(PGNAME))
+                            BName = Trim(Replace_Renamed(PGNAME, Chr(0), ""))
 
                             'パスを除いたプログラム名を取得
-                            TPN = GetElement(BName, "\", 0, 0, GetNumElements(Trim(Replace_Renamed(PrevLine, Chr(0), "")), "\") - 1)
+                            TPN = GetElement(BName, "\", 0, 0, GetNumElements(Trim(Replace_Renamed(PGNAME, Chr(0), "")), "\") - 1)
                             ' Ten Integers, so Len gives 40.
                             Pmc.cb = Len(Pmc)
-                            PBC = GetProcessMemoryInfo(dwHProcess, Pmc, Pmc.cb)
+                            GetProcessMemoryInfo(dwHProcess, Pmc, Pmc.cb)
                             ' Pmc is a module field, so the Pmc columns written by WLVSet show the
                             ' last process that answered GetProcessMemoryInfo. That need not be
                             ' the process of the row being written.
                             WMEMDATA = Pmc.WorkingSetSize
-                            If PrevLine = "" Then
-                                PrevLine = "?" & PG2 & "?"
+                            If PGNAME = "" Then
+                                PGNAME = "?" & PG2 & "?"
                             End If
 
                         End If
@@ -309,13 +299,13 @@ Module Module1
                                 If WMEM(WLoc) <> WMEMDATA Or WStart(WLoc) <> "" Then
                                     WChange = "１"
                                     Form1.ListView2.Items.Add(WRowKey)
-                                    WLVSet(Form1.ListView2, PrevLine, WPID(WLoc), WMEM(WLoc), WMEMDATA, WFlg(WLoc), WMSG(WLoc), 2, WTime, WLoc)
+                                    WLVSet(Form1.ListView2, PGNAME, WPID(WLoc), WMEM(WLoc), WMEMDATA, WFlg(WLoc), WMSG(WLoc), 2, WTime, WLoc)
                                     If WSel(WLoc) = True Then
                                         If WWinOPNF = "" Then
                                             Form1.ListView1.Items.Add(WRowKey)
-                                            WLVSet(Form1.ListView1, PrevLine, WPID(WLoc), WMEM(WLoc), WMEMDATA, WFlg(WLoc), WMSG(WLoc), 1, WTime, WLoc)
+                                            WLVSet(Form1.ListView1, PGNAME, WPID(WLoc), WMEM(WLoc), WMEMDATA, WFlg(WLoc), WMSG(WLoc), 1, WTime, WLoc)
                                         Else
-                                            WLV1Set(WRowKey, PrevLine, WPID(WLoc), WMEM(WLoc), WMEMDATA, WFlg(WLoc), WMSG(WLoc), 1, WTime, WLoc)
+                                            WLV1Set(WRowKey, PGNAME, WPID(WLoc), WMEM(WLoc), WMEMDATA, WFlg(WLoc), WMSG(WLoc), 1, WTime, WLoc)
                                         End If
                                     End If
                                 End If
@@ -353,16 +343,16 @@ Module Module1
                             WRowKey = WDATA & VB.Right("00" & DSEQ, 2) & VB.Right("00" & SeqNo, 2)
                             Form1.ListView2.Items.Add(WRowKey)
 
-                            WLVSet(Form1.ListView2, PrevLine, WPID(UBound(WPID)), WMEM(UBound(WPID)), 0, _
+                            WLVSet(Form1.ListView2, PGNAME, WPID(UBound(WPID)), WMEM(UBound(WPID)), 0, _
                                 WFlg(UBound(WPID)), WMSG(UBound(WPID)), 2, WTime, UBound(WPID))
 
                             If WSel(UBound(WPID)) = True Then
                                 If WWinOPNF = "" Then
                                     Form1.ListView1.Items.Add(WRowKey)
-                                    WLVSet(Form1.ListView1, PrevLine, WPID(UBound(WPID)), WMEM(UBound(WPID)), 0, _
+                                    WLVSet(Form1.ListView1, PGNAME, WPID(UBound(WPID)), WMEM(UBound(WPID)), 0, _
                                         WFlg(UBound(WPID)), WMSG(UBound(WPID)), 1, WTime, UBound(WPID))
                                 Else
-                                    WLV1Set(WRowKey, PrevLine, WPID(UBound(WPID)), WMEM(UBound(WPID)), 0, _
+                                    WLV1Set(WRowKey, PGNAME, WPID(UBound(WPID)), WMEM(UBound(WPID)), 0, _
                                         WFlg(UBound(WPID)), WMSG(UBound(WPID)), 1, WTime, UBound(WPID))
                                 End If
                             End If
@@ -371,7 +361,7 @@ Module Module1
                         End If
                     End If
 
-                    RetVal = CloseHandle(dwHProcess)
+                    CloseHandle(dwHProcess)
                     If Form1.ListView1.Items.Count > 0 Then
                         Form1.ListView1.Items(Form1.ListView1.Items.Count - 1).EnsureVisible()
                     End If
@@ -459,8 +449,6 @@ L0:
 ' of the error.
 L1:
         Form1.Label1.Text = "GetProcesses" & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & " " & Str(Err.Number) & " 内容=" & Err.Description
-
-        WINFO = Form1.Label1.Text
         Resume L0
     End Function
     '----------------------------------------------------------------------------------
