@@ -935,14 +935,14 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
 
     '対象のプロセス情報をＣＡＰＴＩＯＮの中から探し取得する
     Public Sub PgList(ByRef Shori As String, ByRef BName As String, ByRef PID As Integer, ByRef TXT As String)
-        Dim AddgetPs() As Integer
-        Dim AddBNm() As Integer
+        Dim AddTask_HD() As Integer
+        Dim AddPID() As Integer
         Dim WC As Short
         Dim WD As Integer
         Dim Task_HD As Integer          'トップウィンドウハンドル
         Dim NextTask_HD As Integer      'ネクストタスクハンドル
         Dim WFound As String
-        Dim WTitle As String
+        Dim WPIDFound As String
         Dim WE, WJ, WK, WM As Integer
         Dim WnextT_HD As Integer
         Dim WB_no As Short
@@ -950,7 +950,7 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
         Dim WMojicho As String
         Dim WTaskName As New VB6.FixedLengthString(1000)
         Dim WFileName As New VB6.FixedLengthString(1000)
-        Dim WTitlex As String
+        Dim WBName As String
         Dim WChk() As String
         Dim WPMID(1000) As Integer
 
@@ -983,20 +983,20 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
                 Else
                     WFound = "1"
                 End If
-                WTitle = ""
+                WPIDFound = ""
                 If WFound = "1" Then
                     If PID <> 0 Then
                         ' The PID is wrapped in spaces, so PID 5 does not match "PID=15" or
                         ' "PID=50".
                         If InStr(1, VB6.GetItemString(Form1.List4, WC), " PID=" & PID & " ", 1) > 0 Then
 
-                            WTitle = "1"
+                            WPIDFound = "1"
                         End If
                     Else
-                        WTitle = "1"
+                        WPIDFound = "1"
                     End If
                 End If
-                If WFound = "1" And WTitle = "1" Then
+                If WFound = "1" And WPIDFound = "1" Then
                     WE = WE + 1
                     ' The circled-number labels repeat after twenty matches.
                     If WE > 20 Then WE = 1
@@ -1019,36 +1019,34 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
             Do While NextTask_HD
                 WTaskName.Value = ""
                 WFileName.Value = ""
-                ReDim Preserve AddgetPs(WB_no)
-                ReDim Preserve AddBNm(WB_no)
-                AddgetPs(WB_no) = NextTask_HD
+                ReDim Preserve AddTask_HD(WB_no)
+                ReDim Preserve AddPID(WB_no)
+                AddTask_HD(WB_no) = NextTask_HD
 
                 If WnextT_HD <> 0 Then
-                    Dim APP_PID As Integer
-                    WTasknextOK = GetWindowThreadProcessId(NextTask_HD, AddBNm(WB_no))
+                    Dim APP_HD As Integer
+                    WTasknextOK = GetWindowThreadProcessId(NextTask_HD, AddPID(WB_no))
                     If WTasknextOK <> 0 Then
 
-                        Dim BName2, PGNAME2 As String
-                        BName2 = ""
+                        Dim WWinTitle, PGNAME2 As String
+                        WWinTitle = ""
                         'ウィンドウ名を取得する
-                        WK = GetWindowText(AddgetPs(WB_no), WTaskName.Value, 1000)
+                        WK = GetWindowText(AddTask_HD(WB_no), WTaskName.Value, 1000)
 
                         If WK <> 0 Then
                             Form1.List3.Items.Clear()
-                            BName2 = Trim(Microsoft.VisualBasic.Left(WTaskName.Value, WK))
-                            Form1.List3.Items.Add(BName2)
+                            WWinTitle = Trim(Microsoft.VisualBasic.Left(WTaskName.Value, WK))
+                            Form1.List3.Items.Add(WWinTitle)
 
-                            BName2 = Trim(VB6.GetItemString(Form1.List3, 0))
+                            WWinTitle = Trim(VB6.GetItemString(Form1.List3, 0))
                         End If
-                        WTitlex = ""
+                        WBName = ""
                         PGNAME2 = ""
-                        ' 1040 is 1024 + 16, the same rights as PROCESS_QUERY_INFORMATION Or
-                        ' PROCESS_VM_READ.
-                        APP_PID = OpenProcess(1040, 0, AddBNm(WB_no))
-                        If APP_PID <> 0 Then
-                            WD = EnumProcessModules(APP_PID, WPMID(1), 1000, WM)
+                        APP_HD = OpenProcess(PROCESS_QUERY_INFORMATION Or PROCESS_VM_READ, 0, AddPID(WB_no))
+                        If APP_HD <> 0 Then
+                            WD = EnumProcessModules(APP_HD, WPMID(1), 1000, WM)
                             WFileName.Value = Space$(1000)
-                            WD = GetModuleFileNameExA(APP_PID, WPMID(1), WFileName.Value, 1000)
+                            WD = GetModuleFileNameExA(APP_HD, WPMID(1), WFileName.Value, 1000)
 
                             If WD > 0 Then
                                 Form1.List3.Items.Clear()
@@ -1057,22 +1055,22 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
                                 PGNAME2 = VB6.GetItemString(Form1.List3, 0)
 
                                 'パスを除いたファイル名
-                                WTitlex = VB.Right(PGNAME2, Len(PGNAME2) - Len(Folda(PGNAME2)))
+                                WBName = VB.Right(PGNAME2, Len(PGNAME2) - Len(Folda(PGNAME2)))
 
                             End If
                         End If
 
                         'ハンドルを閉じる
-                        WE = CloseHandle(APP_PID)
+                        CloseHandle(APP_HD)
 
                         ' These titles and IME windows are never added to List4.
-                        If WTitlex <> "" And PGNAME2 <> "" And BName2 <> "Program Manager" Then
-                            If VB.Left(BName2, 5) = "msime" Then
+                        If WBName <> "" And PGNAME2 <> "" And WWinTitle <> "Program Manager" Then
+                            If VB.Left(WWinTitle, 5) = "msime" Then
                             Else
-                                WChk = {" BName=" & WTitlex & " PID=" & AddBNm(WB_no) & " TXT=" & BName2 & " PASS=" & PGNAME2, _
-                                        " BName=" & WTitlex & " PID=" & AddBNm(WB_no) & " TXT= PASS=" & PGNAME2, _
-                                     " BName=" & WTitlex & " PID=" & AddBNm(WB_no)}
-                                If InStr(1, BName2, "Default IME", 1) = 0 And InStr(1, BName2, "imejpstmain81", 1) = 0 Then
+                                WChk = {" BName=" & WBName & " PID=" & AddPID(WB_no) & " TXT=" & WWinTitle & " PASS=" & PGNAME2, _
+                                        " BName=" & WBName & " PID=" & AddPID(WB_no) & " TXT= PASS=" & PGNAME2, _
+                                     " BName=" & WBName & " PID=" & AddPID(WB_no)}
+                                If InStr(1, WWinTitle, "Default IME", 1) = 0 And InStr(1, WWinTitle, "imejpstmain81", 1) = 0 Then
                                     For WJ = 0 To Form1.List4.Items.Count - 1
                                         ' An identical entry already exists, so nothing is added.
                                         If VB6.GetItemString(Form1.List4, WJ) = WChk(0) Then Exit For
@@ -1086,7 +1084,7 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
                                         End If
                                         ' An untitled window adds nothing when any entry already
                                         ' starts with the same BName and PID.
-                                        If BName2 = "" And Microsoft.VisualBasic.Left(VB6.GetItemString(Form1.List4, WJ), Len(WChk(2))) = WChk(2) Then
+                                        If WWinTitle = "" And Microsoft.VisualBasic.Left(VB6.GetItemString(Form1.List4, WJ), Len(WChk(2))) = WChk(2) Then
                                             Exit For
                                         End If
                                     Next WJ
