@@ -6,7 +6,6 @@ Module Module1
 
     Public Const STILL_ACTIVE As Integer = &H103 'Get the exit code from
     'the GetExitCodeProcess call.
-    Public Const SYNCHRONIZE2 As Integer = &H100000
     Public Const NORMAL_PRIORITY_CLASS As Integer = &H20
     Public Const PROCESS_QUERY_INFORMATION As Short = 1024 '&H400 'Get type of entry from the
     'GetModuleFileNameEx call.
@@ -97,7 +96,7 @@ Module Module1
     Declare Function Process32First Lib "kernel32" (ByVal hSnapshot As Integer, ByRef lppe As PROCESSENTRY32) As Integer
     Declare Function Process32Next Lib "kernel32" (ByVal hSnapshot As Integer, ByRef lppe As PROCESSENTRY32) As Integer
     Declare Function CloseHandle Lib "Kernel32.dll" (ByVal Handle As Integer) As Integer
-    Declare Function OpenProcess Lib "Kernel32.dll" (ByVal dwDesiredAccessas As Integer, ByVal bInheritHandle As Integer, ByVal dwProcId As Integer) As Integer
+    Declare Function OpenProcess Lib "Kernel32.dll" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal dwProcId As Integer) As Integer
     Declare Function EnumProcesses Lib "PSAPI.DLL" (ByRef lpidProcess As Integer, ByVal cb As Integer, ByRef cbNeeded As Integer) As Integer
     Declare Function GetModuleFileNameExA Lib "PSAPI.DLL" (ByVal hProcess As Integer, ByVal hModule As Integer,
                                                            ByVal ModuleName As String, ByVal nSize As Integer) As Integer
@@ -108,7 +107,6 @@ Module Module1
     Declare Function KillTimer Lib "user32" (ByVal hWnd As Integer, ByVal nIDEvent As Integer) As Integer
     'メモリー数値 API
     Declare Sub GlobalMemoryStatus Lib "kernel32" (ByRef lpBuffer As MEMORYSTATUS)
-    Declare Function OpenProcess Lib "kernel32.dll" (ByVal dwAccess As Integer, ByVal fInherit As Short, ByVal hObject As Integer) As Integer
     Declare Function GetExitCodeProcess Lib "kernel32" (ByVal hProcess As Integer, ByRef lpExitCode As Integer) As Integer
     Declare Function TerminateProcess Lib "kernel32" (ByVal hProcess As Integer, ByVal uExitCode As Integer) As Integer
     Declare Function GetWindowText Lib "user32" Alias "GetWindowTextA" (ByVal hWnd As Integer, ByVal lpString As String, ByVal cch As Integer) As Integer
@@ -727,8 +725,7 @@ L1:     Form1.Label1.Text = "WLV2Set " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") &
         ' 148 is five Integers (20 bytes) plus the 128-character szCSDVersion.
         VInfo.dwOSVersionInfoSize = 148
         VInfo.szCSDVersion = Space(128)
-        Dim lREt As Short
-        lREt = GetVersionExA(VInfo)
+        GetVersionExA(VInfo)
         ' If an error occurs, 0 is returned. That matches neither case in GetProcesses, so no
         ' enumeration takes place.
         getVersion = VInfo.dwPlatformId
@@ -975,9 +972,9 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
             For WC = 0 To Form1.List4.Items.Count - 1
                 WFound = ""
                 If BName <> "" Then
-                    ' Compare mode 1 is text, so "BNAME=" also matches the "BName=" stored in
+                    ' The text compare means "BNAME=" also matches the "BName=" stored in
                     ' List4.
-                    If InStr(1, VB6.GetItemString(Form1.List4, WC), "BNAME=" & BName, 1) > 0 Then
+                    If InStr(1, VB6.GetItemString(Form1.List4, WC), "BNAME=" & BName, vbTextCompare) > 0 Then
                         WFound = "1"
                     End If
                 Else
@@ -988,7 +985,7 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
                     If PID <> 0 Then
                         ' The PID is wrapped in spaces, so PID 5 does not match "PID=15" or
                         ' "PID=50".
-                        If InStr(1, VB6.GetItemString(Form1.List4, WC), " PID=" & PID & " ", 1) > 0 Then
+                        If InStr(1, VB6.GetItemString(Form1.List4, WC), " PID=" & PID & " ", vbTextCompare) > 0 Then
 
                             WPIDFound = "1"
                         End If
@@ -1070,7 +1067,7 @@ L1:     Form1.Label1.Text = "Folda " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss") & "
                                 WChk = {" BName=" & WBName & " PID=" & AddPID(WB_no) & " TXT=" & WWinTitle & " PASS=" & PGNAME2, _
                                         " BName=" & WBName & " PID=" & AddPID(WB_no) & " TXT= PASS=" & PGNAME2, _
                                      " BName=" & WBName & " PID=" & AddPID(WB_no)}
-                                If InStr(1, WWinTitle, "Default IME", 1) = 0 And InStr(1, WWinTitle, "imejpstmain81", 1) = 0 Then
+                                If InStr(1, WWinTitle, "Default IME", vbTextCompare) = 0 And InStr(1, WWinTitle, "imejpstmain81", vbTextCompare) = 0 Then
                                     For WJ = 0 To Form1.List4.Items.Count - 1
                                         ' An identical entry already exists, so nothing is added.
                                         If VB6.GetItemString(Form1.List4, WJ) = WChk(0) Then Exit For
@@ -1157,7 +1154,7 @@ L1:     Form1.Label1.Text = "WAPPSerch " & VB.Format(Now, "yyyy/MM/dd HH:mm:ss")
         On Error GoTo L1
         Cmoji = WData
         For ii = 1 To Len(Cmoji)
-            If Asc(Mid(Cmoji, ii, 1)) < NORMAL_PRIORITY_CLASS Then
+            If Asc(Mid(Cmoji, ii, 1)) < Asc(" ") Then
                 Mid(Cmoji, ii, 1) = "!"
             End If
         Next ii
