@@ -1,7 +1,7 @@
 /* 代替品: Windows API（kernel32 / PSAPI.DLL / user32）の置き換え。
  * Windows の DLL はこのマシンにないため、Module1 と Form1 が呼ぶ関数だけを持ち、
  * 答えはすべて呼ばれた時点のこのマシン（/proc、uname、DISPLAY の X サーバー）から作る。
- * App.config の dllmap で５つの DLL 名をこのライブラリ（libwinapi.so）に向ける。
+ * App.config の dllmap で４つの DLL 名をこのライブラリ（libwinapi.so）に向ける。
  * プロセスのハンドルはその PID、スナップショットのハンドルは SNAP_BASE 以上。 */
 #include <ctype.h>
 #include <dirent.h>
